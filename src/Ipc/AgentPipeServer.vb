@@ -26,20 +26,24 @@ Namespace Ipc
         Public Sub New(engine As AgentEngine)
             If engine Is Nothing Then Throw New ArgumentNullException(NameOf(engine))
             _engine = engine
-            Dim currentUserSid As SecurityIdentifier = WindowsIdentity.GetCurrent.User
-            _pipeSecurity = New PipeSecurity()
-            ' This is the only rule in the ACL, so only the current user's SID is granted access
-            ' to the pipe.
-            _pipeSecurity.AddAccessRule(New PipeAccessRule(currentUserSid,
-                PipeAccessRights.ReadData _
-                Or PipeAccessRights.WriteData _
-                Or PipeAccessRights.ReadAttributes _
-                Or PipeAccessRights.WriteAttributes _
-                Or PipeAccessRights.ReadExtendedAttributes _
-                Or PipeAccessRights.WriteExtendedAttributes _
-                Or PipeAccessRights.CreateNewInstance _
-                Or PipeAccessRights.ReadPermissions,
-                AccessControlType.Allow))
+            ' Mono supports neither WindowsIdentity.User nor a PipeSecurity, so elsewhere the pipe
+            ' is created without one.
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                Dim currentUserSid As SecurityIdentifier = WindowsIdentity.GetCurrent.User
+                _pipeSecurity = New PipeSecurity()
+                ' This is the only rule in the ACL, so only the current user's SID is granted access
+                ' to the pipe.
+                _pipeSecurity.AddAccessRule(New PipeAccessRule(currentUserSid,
+                    PipeAccessRights.ReadData _
+                    Or PipeAccessRights.WriteData _
+                    Or PipeAccessRights.ReadAttributes _
+                    Or PipeAccessRights.WriteAttributes _
+                    Or PipeAccessRights.ReadExtendedAttributes _
+                    Or PipeAccessRights.WriteExtendedAttributes _
+                    Or PipeAccessRights.CreateNewInstance _
+                    Or PipeAccessRights.ReadPermissions,
+                    AccessControlType.Allow))
+            End If
             ' A background thread does not keep the process alive if Stop is never called.
             _serverThread = New Thread(AddressOf ServerLoop)
             _serverThread.IsBackground = True

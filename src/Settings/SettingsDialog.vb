@@ -96,7 +96,7 @@ Public NotInheritable Class SettingsDialog
         Try
             Dim settings As WhatsAppSettings = SettingsStore.Load()
             UILanguage.Current = settings.Language
-            _baseUrl = "https://api.erp-vendor.example/api/evolution"
+            _baseUrl = settings.BaseUrl
             _instanceTextBox.Text = settings.InstanceName
             _apiKeyTextBox.Text = settings.ApiKey
             _timeoutTextBox.Text = settings.RequestTimeoutSeconds.ToString()
@@ -108,6 +108,7 @@ Public NotInheritable Class SettingsDialog
     Private Function BuildSettingsFromForm() As WhatsAppSettings
         Dim settings As New WhatsAppSettings()
         settings.Language = UILanguage.Current
+        settings.BaseUrl = _baseUrl
         settings.InstanceName = _instanceTextBox.Text.Trim()
         settings.ApiKey = _apiKeyTextBox.Text
 
@@ -124,7 +125,7 @@ Public NotInheritable Class SettingsDialog
     Private Function ValidateForm() As String
         Dim validationSettings As New WhatsAppSettings()
 
-        Dim baseUrl As String = "https://api.erp-vendor.example/api/evolution"
+        Dim baseUrl As String = _baseUrl
         If String.IsNullOrWhiteSpace(baseUrl) Then
             Return UILanguage.Text("عنوان الخادم مطلوب.", "Base URL is required.")
         End If
@@ -204,8 +205,9 @@ Public NotInheritable Class SettingsDialog
         Dim instanceName As String = _instanceTextBox.Text
         Dim currentSettings As WhatsAppSettings = BuildSettingsFromForm()
 
-        ' Pairing skips ValidateForm. Only a missing or all-whitespace API key stops it here.
-        If String.IsNullOrWhiteSpace("https://api.erp-vendor.example/api/evolution") OrElse String.IsNullOrWhiteSpace(currentSettings.ApiKey) Then
+        ' Pairing skips ValidateForm. Only a missing or all-whitespace base URL or API key stops it
+        ' here.
+        If String.IsNullOrWhiteSpace(_baseUrl) OrElse String.IsNullOrWhiteSpace(currentSettings.ApiKey) Then
             MessageBox.Show(UILanguage.Text("إعدادات WhatsApp غير مكتملة (Base URL أو API Key).", "WhatsApp settings are incomplete (Base URL or API Key)."),
                 UILanguage.Text("ربط WhatsApp", "Pair WhatsApp"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return

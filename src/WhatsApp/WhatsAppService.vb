@@ -97,11 +97,11 @@ Namespace WhatsApp
         End Function
 
         Private Function ValidateConfiguration() As String
-            If String.IsNullOrWhiteSpace("https://api.vendor.example/api/evolution") Then
+            If String.IsNullOrWhiteSpace(_settings.BaseUrl) Then
                 Return "Evolution BaseUrl is not configured."
             End If
             Dim parsed As Uri = Nothing
-            If Not Uri.TryCreate("https://api.vendor.example/api/evolution".TrimEnd("/"c), UriKind.Absolute, parsed) Then
+            If Not Uri.TryCreate(_settings.BaseUrl.TrimEnd("/"c), UriKind.Absolute, parsed) Then
                 Return "Evolution BaseUrl is not a valid absolute URL."
             End If
             If String.IsNullOrWhiteSpace(_settings.InstanceName) Then
