@@ -760,7 +760,7 @@ Public NotInheritable Class BackendApi
     End Sub
 
     Private Shared Function BuildUrl(relativePath As String) As String
-        Dim baseUrl As String = "https://api.erp-service.example".TrimEnd("/"c)
+        Dim baseUrl As String = If(System.Configuration.ConfigurationManager.AppSettings("BackendBaseUrl"), "https://api.erp-service.example").TrimEnd("/"c)
         Dim path As String = If(relativePath, String.Empty)
         ' A missing leading slash is added, so "api/x" and "/api/x" give the same URL.
         If Not path.StartsWith("/", StringComparison.Ordinal) Then
