@@ -109,6 +109,7 @@ Partial Class UpdateAvailableDialog
         '
         '_laterButton
         '
+        Me._laterButton.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me._laterButton.Location = New System.Drawing.Point(460, 510)
         Me._laterButton.Name = "_laterButton"
         Me._laterButton.Size = New System.Drawing.Size(104, 32)
