@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -87,16 +86,9 @@ Friend NotInheritable Class TestSupport
         Return port
     End Function
 
-    ''' <summary>
-    ''' Sets an appSettings entry of the running configuration, as the program's config file would.
-    ''' </summary>
-    Public Shared Sub SetAppSetting(key As String, value As String)
-        Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
-        config.AppSettings.Settings.Remove(key)
-        config.AppSettings.Settings.Add(key, value)
-        config.Save(ConfigurationSaveMode.Modified)
-        ConfigurationManager.RefreshSection("appSettings")
-    End Sub
+    Public Shared Function RepositoryRoot() As String
+        Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(TestSupport).Assembly.Location), "..", "..", "..", ".."))
+    End Function
 
     Public Shared Function LogText() As String
         Dim folder = Path.Combine(SettingsStore.DataDirectory(), "Logs")
