@@ -163,6 +163,8 @@ Partial Public NotInheritable Class UpdateAvailableDialog
 
             LaunchUpdater(updaterExePath, downloadPath, _agentExePath, agentDir)
 
+            ' The download is over, so the agent's shutdown may close this dialog with the others.
+            _downloading = False
             Try
                 _engine.RequestStop()
             Catch stopEx As Exception

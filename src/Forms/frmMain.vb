@@ -123,6 +123,9 @@ Public NotInheritable Class frmMain
         End Try
 
         Application.Exit()
+        ' Mono ends only the innermost message loop, so with a modal dialog open the exit is queued
+        ' again for the main loop.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then BeginInvoke(New MethodInvoker(AddressOf Application.Exit))
     End Sub
 
     Private Sub ShowSettings()
