@@ -53,6 +53,25 @@ Public Class PipeCommandTests
     End Sub
 
     <Fact>
+    Public Sub CancelRetryAndClearFollowTheItemStates()
+        Using agent As New RunningAgent(Unconfigured)
+            agent.Command("PAUSE")
+            agent.Command("SENDMANY", "0501234567|one;0507654321|two")
+            Dim items = agent.Engine.GetWhatsAppQueueItems()
+            Assert.True(agent.Engine.CancelWhatsAppMessage(items(0).Id))
+            Assert.False(agent.Engine.RetryWhatsAppMessage(items(0).Id))
+            agent.Command("RESUME")
+            Assert.Equal({QueueItemState.Cancelled, QueueItemState.Failed}, agent.SettledItems().Select(Function(i) i.State).ToArray())
+            agent.Command("PAUSE")
+            Assert.True(agent.Engine.RetryWhatsAppMessage(items(1).Id))
+            Assert.False(agent.Engine.CancelWhatsAppMessage(items(0).Id))
+            Assert.Equal(1, agent.Engine.ClearWhatsAppQueueHistory())
+            Dim left = agent.Engine.GetWhatsAppQueueItems().Single()
+            Assert.Equal({items(1).Id.ToString(), "Pending", "0"}, {left.Id.ToString(), left.State.ToString(), left.AttemptCount.ToString()})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnknownCommandIsRefused()
         Using agent As New RunningAgent(Unconfigured)
             Assert.Equal("ERR:Unknown command.", agent.Command("FLY"))

@@ -74,6 +74,11 @@ Public Class WhatsAppTests
         Using agent As New RunningAgent(_evolution.Settings(instanceName:="nobody"))
             Assert.Equal("ERR:Evolution API instance not found (HTTP 404).", agent.Command("TESTCONN"))
         End Using
+        Dim closed = _evolution.Settings()
+        closed.BaseUrl = "http://127.0.0.1:" & TestSupport.FreePort() & "/api/evolution"
+        Using agent As New RunningAgent(closed)
+            Assert.Equal("ERR:Evolution API request failed (HttpRequestException).", agent.Command("TESTCONN"))
+        End Using
     End Sub
 
     <Fact>
