@@ -18,14 +18,17 @@ Namespace Settings
             Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TeltaDex", "Agent")
         End Function
 
+        Private Shared Function FilePath() As String
+            Return Path.Combine(DataDirectory(), SettingsFileName)
+        End Function
+
         ''' <summary>
         ''' A missing or unreadable file gives the defaults.
         ''' </summary>
         Public Shared Function Load() As WhatsAppSettings
             Try
-                Dim filePath = Path.Combine(DataDirectory(), SettingsFileName)
-                If File.Exists(filePath) Then
-                    Dim settings = New JavaScriptSerializer().Deserialize(Of WhatsAppSettings)(File.ReadAllText(filePath))
+                If File.Exists(FilePath()) Then
+                    Dim settings = New JavaScriptSerializer().Deserialize(Of WhatsAppSettings)(File.ReadAllText(FilePath()))
                     If settings IsNot Nothing Then Return settings
                 End If
             Catch ex As Exception
@@ -40,7 +43,7 @@ Namespace Settings
         Public Shared Sub Save(settings As WhatsAppSettings)
             If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
             Directory.CreateDirectory(DataDirectory())
-            File.WriteAllText(Path.Combine(DataDirectory(), SettingsFileName), New JavaScriptSerializer().Serialize(settings))
+            File.WriteAllText(FilePath(), New JavaScriptSerializer().Serialize(settings))
         End Sub
 
         ''' <summary>
