@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Web.Script.Serialization
+Imports TeltaDex.Agent.Forms
 Imports TeltaDex.Agent.Settings
 Imports TeltaDex.Agent.WhatsApp
 
@@ -38,6 +39,9 @@ Public Class PipeCommandTests
             Assert.Equal("+966 50 123 4567", item.PhoneNumber)
             Assert.Equal("Hello" & vbLf & "there", item.Message)
             Assert.Equal(QueueItemState.Pending, item.State)
+            Using dialog As New WhatsAppQueueDialog(agent.Engine)
+                Assert.Equal("966*******67", dialog._grid.Rows(0).Cells(1).Value)
+            End Using
         End Using
     End Sub
 
@@ -127,6 +131,47 @@ Public Class PipeCommandTests
             Assert.Equal(1, item.AttemptCount)
             Assert.Equal("Evolution ApiKey is not configured.", item.LastError)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub QueueWorkerRunsAgainAfterStopAndStart()
+        TestSupport.ResetData()
+        Using queue As New WhatsAppQueue(New WhatsAppService(Unconfigured))
+            queue.Start()
+            queue.StopWorker()
+            queue.Start()
+            queue.Add("0501234567", "Hi", Nothing)
+            Dim deadline = DateTime.UtcNow.AddSeconds(10)
+            Do While queue.GetItems().Single().State = QueueItemState.Pending AndAlso DateTime.UtcNow < deadline
+                Threading.Thread.Sleep(100)
+            Loop
+            Assert.Equal(QueueItemState.Failed, queue.GetItems().Single().State)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnwritableQueueFileDoesNotStopTheWorker()
+        ' A listener that never answers holds the first send until its one-second time-out.
+        Dim silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        silent.Start()
+        Dim settings As New WhatsAppSettings With {.BaseUrl = "http://" & silent.LocalEndpoint.ToString(), .InstanceName = "main", .ApiKey = "k", .RequestTimeoutSeconds = 1}
+        Using agent As New RunningAgent(settings)
+            agent.Command("PAUSE")
+            agent.Command("SENDMANY", "0501234567|one;0507654321|two")
+            agent.Command("RESUME")
+            Dim deadline = DateTime.UtcNow.AddSeconds(10)
+            Do Until agent.Engine.GetWhatsAppQueueItems()(0).State = QueueItemState.Processing OrElse DateTime.UtcNow > deadline
+                Threading.Thread.Sleep(20)
+            Loop
+            ' A file where the queue folder was makes every later write of the queue file fail.
+            Dim folder = Path.Combine(SettingsStore.DataDirectory(), "whatsapp-queue")
+            Directory.Delete(folder, True)
+            File.WriteAllText(folder, String.Empty)
+            Dim items = agent.SettledItems()
+            Assert.Equal({"Failed", "Failed"}, items.Select(Function(i) i.State.ToString()).ToArray())
+            Assert.Equal("Evolution API request timed out.", items(1).LastError)
+        End Using
+        silent.Stop()
     End Sub
 
     <Fact>

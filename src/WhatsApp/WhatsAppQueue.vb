@@ -113,6 +113,11 @@ Namespace WhatsApp
                 AgentLogger.LogException("WhatsApp queue worker join failed.", ex)
             End Try
 
+            ' Cleared after the join, so a later Start creates a new worker.
+            SyncLock _sync
+                _started = False
+            End SyncLock
+
             AgentLogger.Info("WhatsApp queue stopped.")
         End Sub
 
@@ -175,8 +180,12 @@ Namespace WhatsApp
                 [next].LastAttemptAt = DateTime.UtcNow
                 ' Persisted before the send, so a crash mid-send leaves Processing on disk. The
                 ' constructor turns that back to Pending, and the message may then be sent a
-                ' second time.
-                PersistLocked()
+                ' second time. A failed write is logged and the item is still sent.
+                Try
+                    PersistLocked()
+                Catch ex As Exception
+                    AgentLogger.LogException("WhatsApp queue file could not be written.", ex)
+                End Try
                 Return [next]
             End SyncLock
         End Function
@@ -403,12 +412,17 @@ Namespace WhatsApp
                     AgentLogger.LogException("WhatsApp queue worker send threw an exception.", ex)
                 End Try
 
-                ' sendError may be Nothing here; MarkFailed then stores its default text.
-                If success Then
-                    MarkSent(item)
-                Else
-                    MarkFailed(item, sendError)
-                End If
+                ' sendError may be Nothing here; MarkFailed then stores its default text. A queue
+                ' file that cannot be written is logged, so the worker thread keeps running.
+                Try
+                    If success Then
+                        MarkSent(item)
+                    Else
+                        MarkFailed(item, sendError)
+                    End If
+                Catch ex As Exception
+                    AgentLogger.LogException("WhatsApp queue file could not be written.", ex)
+                End Try
             Loop
         End Sub
 
@@ -484,6 +498,7 @@ Namespace WhatsApp
 
         Public Sub Dispose() Implements IDisposable.Dispose
             StopWorker()
+            _wakeEvent.Dispose()
         End Sub
 
 #End Region
