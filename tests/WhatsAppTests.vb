@@ -1,7 +1,6 @@
 Imports StandIns
 Imports System.Drawing
 Imports System.IO
-Imports System.Reflection
 Imports TeltaDex.Agent.Settings
 Imports TeltaDex.Agent.WhatsApp
 
@@ -79,6 +78,10 @@ Public Class WhatsAppTests
         Using agent As New RunningAgent(closed)
             Assert.Equal("ERR:Evolution API request failed (HttpRequestException).", agent.Command("TESTCONN"))
         End Using
+        closed.BaseUrl = String.Empty
+        Using agent As New RunningAgent(closed)
+            Assert.Equal("ERR:Evolution BaseUrl is not configured.", agent.Command("TESTCONN"))
+        End Using
     End Sub
 
     <Fact>
@@ -100,8 +103,14 @@ Public Class WhatsAppTests
         TestSupport.ResetData()
         SettingsStore.Save(_evolution.Settings())
         Using dialog As New SettingsDialog()
-            Dim runTest = GetType(SettingsDialog).GetMethod("RunTestConnection", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Assert.Null(runTest.Invoke(dialog, Nothing))
+            dialog.Show()
+            dialog._testButton.PerformClick()
+            Dim deadline = DateTime.UtcNow.AddSeconds(10)
+            Do Until dialog._testButton.Enabled OrElse DateTime.UtcNow > deadline
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            Assert.Equal(Localization.UILanguage.Text("الاتصال سليم.", "Connection OK."), dialog._statusLabel.Text)
         End Using
     End Sub
 End Class

@@ -62,13 +62,21 @@ Namespace Core
             ' The registry secret is loaded before the pipe starts, so a secret sent later through
             ' SetSecret is not overwritten by the stored one.
             LicenseValidator.LoadSecretFromRegistry()
-            _whatsAppService = New WhatsAppService(SettingsStore.Load())
-            _whatsAppQueue = New WhatsAppQueue(_whatsAppService)
-            _whatsAppQueue.Start()
-            _backendApi = New BackendApi()
-            ' The pipe starts last, after the queue and API client exist, so requests that arrive
-            ' at once find them.
-            _pipeServer.Start()
+            Try
+                _whatsAppService = New WhatsAppService(SettingsStore.Load())
+                _whatsAppQueue = New WhatsAppQueue(_whatsAppService)
+                _whatsAppQueue.Start()
+                _backendApi = New BackendApi()
+                ' The pipe starts last, after the queue and API client exist, so requests that
+                ' arrive at once find them.
+                _pipeServer.Start()
+            Catch
+                ' A failed start leaves the engine stopped, so a later Start can try again.
+                SyncLock _sync
+                    _state = "Stopped"
+                End SyncLock
+                Throw
+            End Try
             AgentLogger.Info("TeltaDex Agent engine started (pid=" & ProcessId() & ").")
         End Sub
 

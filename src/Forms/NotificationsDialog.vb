@@ -347,6 +347,8 @@ Public NotInheritable Class NotificationsDialog
         End Try
 
         SetBusy(False)
+        UpdateAuthUi()
+        UpdateButtonStates()
 
         If result.Exception IsNot Nothing Then
             SetStatus(UILanguage.Text("تعذر تسجيل الدخول.", "Sign-in failed."))

@@ -105,9 +105,8 @@ Public NotInheritable Class WhatsAppPairingDialog
         Try
             Dim bytes As Byte() = Convert.FromBase64String(base64Data)
             Dim img As Image = Nothing
-            Using ms As New IO.MemoryStream(bytes)
-                img = Image.FromStream(ms)
-            End Using
+            ' The image reads from its stream for as long as it lives, so the stream is left open.
+            img = Image.FromStream(New IO.MemoryStream(bytes))
             If img Is Nothing Then Throw New InvalidOperationException("Empty QR image.")
 
             ' The old image is released only after the new one decodes, so a bad payload leaves

@@ -91,7 +91,7 @@ Namespace Forms
 
                     Dim rowIndex = _grid.Rows.Add(New Object() {
                         item.Id.ToString(),
-                        item.PhoneNumber,
+                        MaskPhone(item.PhoneNumber),
                         item.Message,
                         item.State.ToString(),
                         item.AttemptCount.ToString(),

@@ -17,7 +17,7 @@ Namespace Ipc
     ''' </remarks>
     Friend NotInheritable Class AgentPipeServer
         Private ReadOnly _engine As AgentEngine
-        Private ReadOnly _serverThread As Thread
+        Private _serverThread As Thread
         Private ReadOnly _pipeSecurity As PipeSecurity
         Private _currentStream As NamedPipeServerStream
         Private _streamLock As New Object
@@ -51,9 +51,13 @@ Namespace Ipc
         End Sub
 
         Public Sub Start()
-            ' Start is a no-op on repeat, because a Thread can only be started once.
+            ' Start is a no-op while running. A Thread can only be started once, so a Start after
+            ' Stop runs the loop on a new one.
             If _running Then Return
             _running = True
+            If Not _serverThread.ThreadState.HasFlag(Threading.ThreadState.Unstarted) Then
+                _serverThread = New Thread(AddressOf ServerLoop) With {.IsBackground = True, .Name = _serverThread.Name}
+            End If
             _serverThread.Start()
             AgentLogger.Info("Agent pipe server started.")
         End Sub
@@ -98,10 +102,11 @@ Namespace Ipc
                     SyncLock _streamLock
                         _currentStream = newStream
                     End SyncLock
+                    ' Set before the wait, so Finally disposes the stream when the wait fails too.
+                    stream = newStream
                     ' This blocks until a client connects. Clients are served one at a time, so a
                     ' slow client holds up the others for up to the 30-second read timeout.
                     newStream.WaitForConnection()
-                    stream = newStream
 
                     Dim request As String = PipeTransport.ReadMessage(stream, 30000)
                     Dim commandName As String = Nothing

@@ -113,7 +113,8 @@ Public NotInheritable Class SettingsDialog
         settings.ApiKey = _apiKeyTextBox.Text
 
         Dim timeout As Integer = 30
-        Integer.TryParse(_timeoutTextBox.Text.Trim(), timeout)
+        ' TryParse gives 0 on failure, so an empty or non-numeric field keeps the default of 30.
+        If Not Integer.TryParse(_timeoutTextBox.Text.Trim(), timeout) Then timeout = 30
         settings.RequestTimeoutSeconds = timeout
         Return settings
     End Function
@@ -183,9 +184,10 @@ Public NotInheritable Class SettingsDialog
         End Try
     End Sub
 
-    Private Function RunTestConnection() As String
-        Dim settings As WhatsAppSettings = BuildSettingsFromForm()
-
+    ''' <summary>
+    ''' Runs on a worker thread, so the caller reads the settings from the form beforehand.
+    ''' </summary>
+    Private Function RunTestConnection(settings As WhatsAppSettings) As String
         ' Using disposes the service on both the success and the failure return.
         Using service As New WhatsAppService(settings)
             Dim message As String = Nothing
@@ -240,9 +242,11 @@ Public NotInheritable Class SettingsDialog
         _statusLabel.Text = UILanguage.Text("جاري اختبار الاتصال...", "Testing connection...")
 
         Try
-            ' RunTestConnection runs on a worker thread. After the Await, the code resumes on the
-            ' UI thread, so the status label can be updated here.
-            Dim errorMessage As String = Await Task.Run(Function() RunTestConnection())
+            ' RunTestConnection runs on a worker thread, so the form is read here on the UI
+            ' thread. After the Await, the code resumes on the UI thread, so the status label can
+            ' be updated here.
+            Dim settings As WhatsAppSettings = BuildSettingsFromForm()
+            Dim errorMessage As String = Await Task.Run(Function() RunTestConnection(settings))
             If errorMessage Is Nothing Then
                 _statusLabel.Text = UILanguage.Text("الاتصال سليم.", "Connection OK.")
             Else
