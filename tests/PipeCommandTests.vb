@@ -142,7 +142,7 @@ Public Class PipeCommandTests
             queue.Start()
             queue.Add("0501234567", "Hi", Nothing)
             Dim deadline = DateTime.UtcNow.AddSeconds(10)
-            Do While queue.GetItems().Single().State = QueueItemState.Pending AndAlso DateTime.UtcNow < deadline
+            Do Until queue.GetItems().Single().State = QueueItemState.Failed OrElse DateTime.UtcNow > deadline
                 Threading.Thread.Sleep(100)
             Loop
             Assert.Equal(QueueItemState.Failed, queue.GetItems().Single().State)
