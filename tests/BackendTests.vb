@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports System.Threading
 Imports StandIns
 Imports TeltaDex.Agent.Backend
 Imports TeltaDex.Agent.Forms
@@ -106,21 +105,14 @@ Public Class BackendTests
             Using dialog As New UpdateAvailableDialog(agent.Engine, info, Path.Combine(agentFolder, "TeltaDex.Agent.exe"))
                 dialog.Show()
                 dialog._updateNowButton.PerformClick()
-                Dim deadline = DateTime.UtcNow.AddSeconds(20)
-                Do While dialog.DialogResult <> DialogResult.OK AndAlso DateTime.UtcNow < deadline
-                    Application.DoEvents()
-                    Thread.Sleep(20)
-                Loop
+                TestSupport.WaitUntil(Function() dialog.DialogResult = DialogResult.OK)
                 Assert.Equal(DialogResult.OK, dialog.DialogResult)
             End Using
             Assert.True(agent.ExitEvent.WaitOne(0))
         End Using
 
         Dim extracted = Path.Combine(agentFolder, "update-1.1.0.txt")
-        Dim waitUntil = DateTime.UtcNow.AddSeconds(20)
-        Do Until (File.Exists(updaterLog) AndAlso File.ReadAllText(updaterLog).Contains("Usage:")) OrElse DateTime.UtcNow > waitUntil
-            Thread.Sleep(100)
-        Loop
+        TestSupport.WaitUntil(Function() File.Exists(updaterLog) AndAlso File.ReadAllText(updaterLog).Contains("Usage:"))
         Assert.StartsWith("Update 1.1.0", File.ReadAllText(extracted))
         Assert.Contains("Agent started again.", File.ReadAllText(updaterLog))
     End Sub

@@ -141,10 +141,7 @@ Public Class PipeCommandTests
             queue.StopWorker()
             queue.Start()
             queue.Add("0501234567", "Hi", Nothing)
-            Dim deadline = DateTime.UtcNow.AddSeconds(10)
-            Do Until queue.GetItems().Single().State = QueueItemState.Failed OrElse DateTime.UtcNow > deadline
-                Threading.Thread.Sleep(100)
-            Loop
+            TestSupport.WaitUntil(Function() queue.GetItems().Single().State = QueueItemState.Failed)
             Assert.Equal(QueueItemState.Failed, queue.GetItems().Single().State)
         End Using
     End Sub
@@ -159,10 +156,7 @@ Public Class PipeCommandTests
             agent.Command("PAUSE")
             agent.Command("SENDMANY", "0501234567|one;0507654321|two")
             agent.Command("RESUME")
-            Dim deadline = DateTime.UtcNow.AddSeconds(10)
-            Do Until agent.Engine.GetWhatsAppQueueItems()(0).State = QueueItemState.Processing OrElse DateTime.UtcNow > deadline
-                Threading.Thread.Sleep(20)
-            Loop
+            TestSupport.WaitUntil(Function() agent.Engine.GetWhatsAppQueueItems()(0).State = QueueItemState.Processing)
             ' A file where the queue folder was makes every later write of the queue file fail.
             Dim folder = Path.Combine(SettingsStore.DataDirectory(), "whatsapp-queue")
             Directory.Delete(folder, True)

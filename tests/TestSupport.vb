@@ -44,12 +44,8 @@ Friend NotInheritable Class RunningAgent
     ''' Waits until the queue holds no Pending or Processing item, then returns its items.
     ''' </summary>
     Public Function SettledItems() As List(Of QueueItem)
-        Dim deadline = DateTime.UtcNow.AddSeconds(20)
-        Do
-            Dim items = Engine.GetWhatsAppQueueItems()
-            If items.All(Function(i) i.State <> QueueItemState.Pending AndAlso i.State <> QueueItemState.Processing) OrElse DateTime.UtcNow > deadline Then Return items
-            Thread.Sleep(100)
-        Loop
+        TestSupport.WaitUntil(Function() Engine.GetWhatsAppQueueItems().All(Function(i) i.State <> QueueItemState.Pending AndAlso i.State <> QueueItemState.Processing))
+        Return Engine.GetWhatsAppQueueItems()
     End Function
 
     ''' <summary>
@@ -76,6 +72,18 @@ Friend NotInheritable Class TestSupport
         For Each entry In Directory.GetFileSystemEntries(folder).Where(Function(e) Path.GetFileName(e) <> "Logs")
             If Directory.Exists(entry) Then Directory.Delete(entry, True) Else File.Delete(entry)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Polls until the condition holds or 20 seconds pass, running this thread's message loop in
+    ''' between so that a form under test gets its events.
+    ''' </summary>
+    Public Shared Sub WaitUntil(condition As Func(Of Boolean))
+        Dim deadline = DateTime.UtcNow.AddSeconds(20)
+        Do Until condition() OrElse DateTime.UtcNow > deadline
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
     End Sub
 
     Public Shared Function FreePort() As Integer

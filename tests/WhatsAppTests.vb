@@ -105,11 +105,7 @@ Public Class WhatsAppTests
         Using dialog As New SettingsDialog()
             dialog.Show()
             dialog._testButton.PerformClick()
-            Dim deadline = DateTime.UtcNow.AddSeconds(10)
-            Do Until dialog._testButton.Enabled OrElse DateTime.UtcNow > deadline
-                Application.DoEvents()
-                Threading.Thread.Sleep(20)
-            Loop
+            TestSupport.WaitUntil(Function() dialog._testButton.Enabled)
             Assert.Equal(Localization.UILanguage.Text("الاتصال سليم.", "Connection OK."), dialog._statusLabel.Text)
         End Using
     End Sub
