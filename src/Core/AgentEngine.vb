@@ -255,8 +255,7 @@ Namespace Core
                 Return False
             End If
 
-            ' These literals equal AgentInfo.Product and AgentInfo.VersionCode.
-            Return api.CheckForUpdate("CALRELOR_AGENT", 1, updateInfo, errorMessage)
+            Return api.CheckForUpdate(AgentInfo.Product, AgentInfo.VersionCode, updateInfo, errorMessage)
         End Function
 
         Public Function GetNotifications(ByRef errorMessage As String) As List(Of NotificationItem)

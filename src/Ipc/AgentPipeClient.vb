@@ -6,8 +6,7 @@ Namespace Ipc
     ''' </summary>
     Friend NotInheritable Class AgentPipeClient
         ''' <summary>
-        ''' The server builds its pipe from the same literal name, so the two must be changed
-        ''' together.
+        ''' The server builds its pipe from this name too.
         ''' </summary>
         Public Const PipeName As String = "TeltaDex.Agent.v1"
         Private Const ConnectTimeoutMs As Integer = 3000

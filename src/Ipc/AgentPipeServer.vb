@@ -84,7 +84,7 @@ Namespace Ipc
             ' Only one instance is allowed. A fresh stream is made for each client after the
             ' previous one has been disposed.
             Return New NamedPipeServerStream(
-                "TeltaDex.Agent.v1",
+                AgentPipeClient.PipeName,
                 PipeDirection.InOut,
                 1,
                 PipeTransmissionMode.Byte,
