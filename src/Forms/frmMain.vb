@@ -194,12 +194,12 @@ Public NotInheritable Class frmMain
         ' BeginInvoke.
         Task.Run(Sub()
                      Dim updateInfo As Backend.UpdateInfo = Nothing
-                     Dim showBefore As String = Nothing
+                     Dim errorMessage As String = Nothing
                      Dim updateAvailable = False
                      Dim checkFailed = False
 
                      Try
-                         updateAvailable = _engine.CheckForUpdates(updateInfo, showBefore)
+                         updateAvailable = _engine.CheckForUpdates(updateInfo, errorMessage)
                      Catch ex As Exception
                          ' An exception is recorded as a failure rather than rethrown, because
                          ' nothing awaits this task.

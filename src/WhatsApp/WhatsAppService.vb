@@ -58,9 +58,9 @@ Namespace WhatsApp
         Public Function TestConnection(ByRef errorMessage As String) As Boolean
             errorMessage = Nothing
 
-            Dim ConfigError = ValidateConfiguration()
-            If ConfigError IsNot Nothing Then
-                errorMessage = ConfigError
+            Dim configError = ValidateConfiguration()
+            If configError IsNot Nothing Then
+                errorMessage = configError
                 Return False
             End If
 
