@@ -70,7 +70,7 @@ Public NotInheritable Class BackendApi
 
         errorMessage = Nothing
         ' The username is trimmed but the password is used exactly as typed.
-        Dim trimmedUsername As String = (If(username, String.Empty)).Trim()
+        Dim trimmedUsername As String = If(username, String.Empty).Trim()
         Dim passwordText As String = If(password, String.Empty)
 
         If trimmedUsername = String.Empty OrElse passwordText = String.Empty Then

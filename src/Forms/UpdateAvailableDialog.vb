@@ -125,7 +125,7 @@ Partial Public NotInheritable Class UpdateAvailableDialog
         Dim downloadPath As String = Nothing
 
         Try
-            Dim rawDownloadUrl As String = (If(_update.DownloadUrl, String.Empty)).Trim()
+            Dim rawDownloadUrl As String = If(_update.DownloadUrl, String.Empty).Trim()
 
             Dim downloadUri As Uri = Nothing
             If Not Uri.TryCreate(rawDownloadUrl, UriKind.Absolute, downloadUri) Then

@@ -104,9 +104,8 @@ Public NotInheritable Class WhatsAppPairingDialog
     Private Sub ShowQrImage(ByVal base64Data As String)
         Try
             Dim bytes As Byte() = Convert.FromBase64String(base64Data)
-            Dim img As Image = Nothing
             ' The image reads from its stream for as long as it lives, so the stream is left open.
-            img = Image.FromStream(New IO.MemoryStream(bytes))
+            Dim img As Image = Image.FromStream(New IO.MemoryStream(bytes))
             If img Is Nothing Then Throw New InvalidOperationException("Empty QR image.")
 
             ' The old image is released only after the new one decodes, so a bad payload leaves

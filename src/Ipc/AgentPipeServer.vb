@@ -98,15 +98,14 @@ Namespace Ipc
             While _running
                 Dim stream As NamedPipeServerStream = Nothing
                 Try
-                    Dim newStream As NamedPipeServerStream = CreateStream()
-                    SyncLock _streamLock
-                        _currentStream = newStream
-                    End SyncLock
                     ' Set before the wait, so Finally disposes the stream when the wait fails too.
-                    stream = newStream
+                    stream = CreateStream()
+                    SyncLock _streamLock
+                        _currentStream = stream
+                    End SyncLock
                     ' This blocks until a client connects. Clients are served one at a time, so a
                     ' slow client holds up the others for up to the 30-second read timeout.
-                    newStream.WaitForConnection()
+                    stream.WaitForConnection()
 
                     Dim request As String = PipeTransport.ReadMessage(stream, 30000)
                     Dim commandName As String = Nothing

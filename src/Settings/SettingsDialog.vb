@@ -124,15 +124,12 @@ Public NotInheritable Class SettingsDialog
     ''' check.
     ''' </summary>
     Private Function ValidateForm() As String
-        Dim validationSettings As New WhatsAppSettings()
-
-        Dim baseUrl As String = _baseUrl
-        If String.IsNullOrWhiteSpace(baseUrl) Then
+        If String.IsNullOrWhiteSpace(_baseUrl) Then
             Return UILanguage.Text("عنوان الخادم مطلوب.", "Base URL is required.")
         End If
 
         Dim parsedUri As Uri = Nothing
-        If Not Uri.TryCreate(baseUrl, UriKind.Absolute, parsedUri) OrElse
+        If Not Uri.TryCreate(_baseUrl, UriKind.Absolute, parsedUri) OrElse
            (parsedUri.Scheme <> Uri.UriSchemeHttp AndAlso parsedUri.Scheme <> Uri.UriSchemeHttps) Then
             Return UILanguage.Text("عنوان الخادم ليس عنوان HTTP(S) صحيحاً.", "Base URL is not a valid HTTP(S) URL.")
         End If
