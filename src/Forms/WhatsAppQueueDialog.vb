@@ -1,6 +1,3 @@
-Imports System.ComponentModel
-Imports System.Linq
-Imports System.Windows.Forms
 Imports TeltaDex.Agent.Core
 Imports TeltaDex.Agent.Localization
 Imports TeltaDex.Agent.Logging
@@ -240,10 +237,6 @@ Namespace Forms
                 _refreshTimer.Dispose()
             End If
             MyBase.OnFormClosed(e)
-        End Sub
-
-        Private Sub WhatsAppQueueDialog_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-
         End Sub
     End Class
 End Namespace

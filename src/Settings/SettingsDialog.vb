@@ -223,10 +223,6 @@ Public NotInheritable Class SettingsDialog
         DialogResult = System.Windows.Forms.DialogResult.Cancel
     End Sub
 
-    Private Sub SettingsDialog_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-
-    End Sub
-
     Private Async Sub OnTestClicked(sender As Object, e As EventArgs) Handles _testButton.Click
         Dim validationError As String = ValidateForm()
         If validationError IsNot Nothing Then
