@@ -57,9 +57,7 @@ Public NotInheritable Class BackendApi
     ''' </summary>
     Public Shared ReadOnly Property HasStoredCredentials As Boolean
         Get
-            Dim credentials As NotificationCredentials = _
-                NotificationCredentials.Load()
-            Return credentials.HasValue
+            Return NotificationCredentials.Load().HasValue
         End Get
     End Property
 
