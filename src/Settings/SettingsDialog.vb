@@ -112,7 +112,7 @@ Public NotInheritable Class SettingsDialog
         settings.InstanceName = _instanceTextBox.Text.Trim()
         settings.ApiKey = _apiKeyTextBox.Text
 
-        Dim timeout As Integer = 30
+        Dim timeout As Integer
         ' TryParse gives 0 on failure, so an empty or non-numeric field keeps the default of 30.
         If Not Integer.TryParse(_timeoutTextBox.Text.Trim(), timeout) Then timeout = 30
         settings.RequestTimeoutSeconds = timeout
